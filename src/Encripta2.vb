@@ -119,7 +119,7 @@ Public Class Encripta2
 
             v_Bin1 = Mid(v_Resultado, 1, 32)
             v_Bin2 = Mid(v_Resultado, 33, 32)
-            v_Bin3 = Mid(v_Resultado, 65, 2)
+            v_Bin3 = Mid(v_Resultado, 65, 3)
 
             v_Dec1 = Convert.ToInt64(v_Bin1, 2)
             v_Dec2 = Convert.ToInt64(v_Bin2, 2)
@@ -175,7 +175,7 @@ Public Class Encripta2
 
         v_Bin1 = Convert.ToString(v_Dec1, 2).PadLeft(32, "0")
         v_Bin2 = Convert.ToString(v_Dec2, 2).PadLeft(32, "0")
-        v_Bin3 = Convert.ToString(v_Dec3, 2).PadLeft(2, "0")
+        v_Bin3 = Convert.ToString(v_Dec3, 2).PadLeft(3, "0")
 
         szResultado = v_Bin1 + v_Bin2 + v_Bin3
 
