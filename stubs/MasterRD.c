@@ -29,6 +29,13 @@ static int iso15693_mode = 0;    /* 0: ISO14443A, 1: ISO15693 */
 static int selected = -1;
 static int auth_sector = -1;
 
+/* Drops the selected card and its authenticated sector. */
+static void deselect(void)
+{
+    selected = -1;
+    auth_sector = -1;
+}
+
 static void blank(card *c)
 {
     memset(c->mem, 0, sizeof c->mem);
@@ -66,23 +73,16 @@ int stub_field(const char *uids)
     }
     memcpy(field, nuevo, sizeof(card) * n);
     ncards = n;
-    selected = -1;
-    auth_sector = -1;
+    deselect();
     return 0;
 }
 
-static void ensure_field(void)
-{
-    if (ncards < 0) stub_field("1A2B3C4D,E0040150A1B2C3D4");
-}
-
-/* Cards that answer in the current mode: ISO14443A (Mifare and NFC) or ISO15693. */
+/* Counts the ISO14443A cards (Mifare and NFC) in the field; last gets the index of the last one. */
 static int count_14443a(int *last)
 {
     int n = 0;
-    ensure_field();
     for (int i = 0; i < ncards; i++)
-        if (field[i].type != ISO15693) { n++; if (last) *last = i; }
+        if (field[i].type != ISO15693) { n++; *last = i; }
     return n;
 }
 
@@ -95,8 +95,8 @@ int rf_init_com(int port, int baud)
     if (port != 1) return 1;
     port_open = 1;
     iso15693_mode = 0;
-    selected = -1;
-    auth_sector = -1;
+    if (ncards < 0) stub_field("1A2B3C4D,E0040150A1B2C3D4");
+    deselect();
     return 0;
 }
 
@@ -104,8 +104,7 @@ int rf_ClosePort(void)
 {
     if (!port_open) return 1;
     port_open = 0;
-    selected = -1;
-    auth_sector = -1;
+    deselect();
     return 0;
 }
 
@@ -116,27 +115,29 @@ int rf_init_type(short icdev, unsigned char type)
     if (type == '1') iso15693_mode = 1;
     else if (type == 'A') iso15693_mode = 0;
     else return 1;
-    selected = -1;
-    auth_sector = -1;
+    deselect();
+    return 0;
+}
+
+/* The beeper and the LED only show as a line on standard error. */
+static int signal_line(const char *what, int value)
+{
+    if (!port_open) return 1;
+    fprintf(stderr, "MasterRD: %s %d\n", what, value);
+    fflush(stderr);
     return 0;
 }
 
 int rf_beep(short icdev, unsigned char tiempo)
 {
     (void)icdev;
-    if (!port_open) return 1;
-    fprintf(stderr, "MasterRD: beep %d\n", tiempo);
-    fflush(stderr);
-    return 0;
+    return signal_line("beep", tiempo);
 }
 
 int rf_light(short icdev, unsigned char color)
 {
     (void)icdev;
-    if (!port_open) return 1;
-    fprintf(stderr, "MasterRD: light %d\n", color);
-    fflush(stderr);
-    return 0;
+    return signal_line("light", color);
 }
 
 int rf_request(short icdev, unsigned char model, short *tagtype)
@@ -145,8 +146,7 @@ int rf_request(short icdev, unsigned char model, short *tagtype)
     (void)icdev; (void)model;
     if (!ready_14443a() || count_14443a(&i) == 0) return 1;
     *tagtype = field[i].type == MIFARE ? 0x0004 : 0x0044;
-    selected = -1;
-    auth_sector = -1;
+    deselect();
     return 0;
 }
 
@@ -164,12 +164,11 @@ int rf_select(short icdev, unsigned char *snr, unsigned char srclen, unsigned ch
 {
     (void)icdev;
     if (!ready_14443a()) return 1;
-    ensure_field();
     for (int i = 0; i < ncards; i++) {
         if (field[i].type == ISO15693 || srclen > field[i].uidlen) continue;
         if (memcmp(field[i].uid, snr, srclen) == 0) {
+            deselect();
             selected = i;
-            auth_sector = -1;
             *size = field[i].type == MIFARE ? 0x08 : 0x00;
             return 0;
         }
@@ -181,11 +180,10 @@ int rf_ul_select(short icdev, unsigned char *snr, unsigned char *len)
 {
     (void)icdev;
     if (!ready_14443a()) return 1;
-    ensure_field();
     for (int i = 0; i < ncards; i++) {
         if (field[i].type != NFC) continue;
+        deselect();
         selected = i;
-        auth_sector = -1;
         memcpy(snr, field[i].uid, 7);
         *len = 7;
         return 0;
@@ -240,7 +238,6 @@ static int inventory(unsigned char *buff, unsigned char *len)
 {
     int n = 0;
     if (!ready_15693()) return 1;
-    ensure_field();
     for (int i = 0; i < ncards; i++) {
         if (field[i].type != ISO15693) continue;
         buff[9 * n] = 0;
@@ -266,7 +263,6 @@ int ISO15693_Inventorys(short icdev, unsigned char *buff, unsigned char *len)
 
 static card *find_tag(const unsigned char *uid)
 {
-    ensure_field();
     for (int i = 0; i < ncards; i++)
         if (field[i].type == ISO15693 && memcmp(field[i].uid, uid, 8) == 0) return &field[i];
     return NULL;
