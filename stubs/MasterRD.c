@@ -2,8 +2,9 @@
  * Stand-in for MasterRD.dll, the driver of the RFID/NFC card reader that IBDual drives through
  * mo_declare.vb. It is not the driver: it plays a reader on serial port 1 with the cards of a
  * field held in memory (Mifare Classic 1K, NFC Ultralight and ISO15693), so that IBDual runs
- * where the device is not. Only the functions that IBDual calls are here, and stub_field, which
- * sets the field for the tests. Every function returns 0 for success and nonzero for failure.
+ * where the device is not. Only the functions that IBDual calls are here, with stub_field, which
+ * sets the field for the tests, and stub_last_beep and stub_last_light, which give the tests the
+ * last signals. Every function returns 0 for success and nonzero for failure.
  */
 #include <ctype.h>
 #include <stdio.h>
@@ -120,9 +121,12 @@ int rf_init_type(short icdev, unsigned char type)
 }
 
 /* The beeper and the LED only show as a line on standard error. */
-static int signal_line(const char *what, int value)
+static int last_beep = -1, last_light = -1;
+
+static int signal_line(const char *what, int value, int *last)
 {
     if (!port_open) return 1;
+    *last = value;
     fprintf(stderr, "MasterRD: %s %d\n", what, value);
     fflush(stderr);
     return 0;
@@ -131,14 +135,18 @@ static int signal_line(const char *what, int value)
 int rf_beep(short icdev, unsigned char tiempo)
 {
     (void)icdev;
-    return signal_line("beep", tiempo);
+    return signal_line("beep", tiempo, &last_beep);
 }
 
 int rf_light(short icdev, unsigned char color)
 {
     (void)icdev;
-    return signal_line("light", color);
+    return signal_line("light", color, &last_light);
 }
+
+/* For the tests: the last values that rf_beep and rf_light passed on, -1 if none yet. */
+int stub_last_beep(void) { return last_beep; }
+int stub_last_light(void) { return last_light; }
 
 int rf_request(short icdev, unsigned char model, short *tagtype)
 {

@@ -6,6 +6,9 @@ Public Class LectorTests
 
     ' Fija las tarjetas presentes en el campo del lector sustituto.
     Private Declare Function stub_field Lib "MasterRD.dll" (<Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPStr)> ByVal uids As String) As Integer
+    ' Últimos valores que el lector sustituto recibió de rf_beep y de rf_light.
+    Private Declare Function stub_last_beep Lib "MasterRD.dll" () As Integer
+    Private Declare Function stub_last_light Lib "MasterRD.dll" () As Integer
 
     Private Const Llave As String = "FFFFFFFFFFFF"
     Private Const Datos As String = "00112233445566778899AABBCCDDEEFF"
@@ -50,6 +53,8 @@ Public Class LectorTests
         Campo("1A2B3C4D")
         Lector.Beep(30)
         Lector.Led(2)
+        Assert.Equal(30, stub_last_beep())
+        Assert.Equal(2, stub_last_light())
     End Sub
 
     <Fact>
