@@ -120,7 +120,7 @@ int rf_init_type(short icdev, unsigned char type)
     return 0;
 }
 
-/* The beeper and the LED only show as a line on standard error. */
+/* The beeper and the LED show as a line on standard error; the last value of each is kept for the tests. */
 static int last_beep = -1, last_light = -1;
 
 static int signal_line(const char *what, int value, int *last)
