@@ -352,7 +352,8 @@ Public Class Boleto
         rt = ""
 
         For caAscii = 1 To Len(cadena)
-            rt = rt & Asc(Mid(cadena, caAscii, 1)).ToString().PadLeft(2, "0"c)
+            ' Los códigos menores a 32 y los mayores a 99 ocupan tres dígitos, los demás dos.
+            rt = rt & Asc(Mid(cadena, caAscii, 1)).ToString().PadLeft(IIf(Asc(Mid(cadena, caAscii, 1)) < 32, 3, 2), "0"c)
         Next
 
         Return rt
@@ -367,8 +368,10 @@ Public Class Boleto
         rt = ""
 
         For caDec = 1 To Len(cadena)
-            rt = rt & Chr(CInt(Mid(cadena, caDec, 2)))
-            caDec = caDec + 1
+            ' Un par menor a 32 es el inicio de un código de tres dígitos.
+            Dim Digitos As Integer = IIf(CInt(Mid(cadena, caDec, 2)) < 32, 3, 2)
+            rt = rt & Chr(CInt(Mid(cadena, caDec, Digitos)))
+            caDec = caDec + Digitos - 1
         Next
 
         Return rt

@@ -222,7 +222,7 @@ Public Class IBDual
         ' double beep only when every page succeeded. Writes are not undone, so a failure on page
         ' 7 leaves pages 5 and 6 already written.
         Led(3)
-        ' Cadena is cut into 8, 8, 8, 8 and 4 characters for pages 5 to 9, 36 characters in all.
+        ' Cadena is cut into 8 characters for each of pages 5 to 9, 40 characters in all.
         ' Each slice is padded with "0" to 32 characters, so "A1B2C3D4" is sent as "A1B2C3D4"
         ' followed by 24 zeros.
         Respuesta = EscribeTarjeta(True, "", 5, Mid(Cadena, 1, 8).PadRight(32, "0"c), True)
@@ -233,7 +233,7 @@ Public Class IBDual
         If Mid(Respuesta, 1, 2) <> "OK" Then Led(1) : Return "Error de Lectura/Escritura"
         Respuesta = EscribeTarjeta(True, "", 8, Mid(Cadena, 25, 8).PadRight(32, "0"c), True)
         If Mid(Respuesta, 1, 2) <> "OK" Then Led(1) : Return "Error de Lectura/Escritura"
-        Respuesta = EscribeTarjeta(True, "", 9, Mid(Cadena, 33, 4).PadRight(32, "0"c), True)
+        Respuesta = EscribeTarjeta(True, "", 9, Mid(Cadena, 33, 8).PadRight(32, "0"c), True)
         If Mid(Respuesta, 1, 2) <> "OK" Then Led(1) : Return "Error de Lectura/Escritura"
         Beep(30) : Beep(20)
         Led(2)
@@ -382,11 +382,12 @@ Public Class IBDual
                 bytesUID(a) = Val("&H" & Mid(UID, a * 2 + 1, 2))
             Next
             a = ISO15693_Read(0, 6, bytesUID(0), Bloque, 1, u(0), longi)
+            If a <> 0 Then Return "Error"
             For a = 0 To longi - 1
                 devuelve &= (Right("00" & Hex(u(a)), 2))
             Next
             ' On success the hex is returned without an "OK" prefix, so the prefix test used
-            ' elsewhere does not apply. Only an exception yields "Error".
+            ' elsewhere does not apply. A failed read or an exception yields "Error".
             Return devuelve
         Catch ex As Exception
             Return "Error"
@@ -419,7 +420,7 @@ Public Class IBDual
                 u(a) = Val("&H" & Mid(Cuerpo, a * 2 + 1, 2))
             Next
             a = ISO15693_Write(0, 6, uID(0), Bloque, u(0))
-            Return True
+            If a = 0 Then Return True Else Return False
         Catch ex As Exception
             Return False
         End Try
@@ -439,17 +440,16 @@ Public Class IBDual
             ' reader error the same way as no tag in range.
             If a <> 0 Then NumInventorys = 0 : Return True
 
-            ' Any reply length other than 9, 18, 27 or 36, such as five tags, leaves NumInventorys
-            ' and ListaInvs as the caller passed them.
+            ' Any reply length other than 9, 18, 27 or 36, such as five tags, gives no tags.
+            NumInventorys = 0 : ListaInvs = ""
             For a = 0 To longi - 1
                 devuelve &= (Right("00" & Hex(uID(a)), 2))
             Next
             ' Each tag takes 9 bytes (18 hex characters) and its first byte is skipped, so the
-            ' UIDs start at characters 3, 21, 39 and 57. With one tag the eight UID bytes are
-            ' written in reverse order; with two to four tags they keep reader order, so the same
-            ' tag can appear in either form.
+            ' UIDs start at characters 3, 21, 39 and 57, in reader order as IB_ISO_15693_Inventory
+            ' returns them.
             If longi = 9 Then 'Esto quiere decir que lee UNO
-                ListaInvs = Mid(devuelve, 17, 2) & Mid(devuelve, 15, 2) & Mid(devuelve, 13, 2) & Mid(devuelve, 11, 2) & Mid(devuelve, 9, 2) & Mid(devuelve, 7, 2) & Mid(devuelve, 5, 2) & Mid(devuelve, 3, 2)
+                ListaInvs = Mid(devuelve, 3, 16)
                 NumInventorys = 1
             End If
             If longi = 18 Then 'Esto quiere decir que lee DOS

@@ -51,7 +51,7 @@ Module mo_declare
     ' Escribe en bloque (para Mifare clásica escribe 16 bytes)
     Public Declare Function rf_M1_write Lib "MasterRD.dll" (ByVal icdev As Short, ByVal block As Byte, ByRef buff As Byte) As Int32
 
-    Public Declare Function rf_ul_write Lib "MasterRD.dll" (ByVal icdev As Short, ByVal page As Byte, ByVal pData As Byte) As Int32
+    Public Declare Function rf_ul_write Lib "MasterRD.dll" (ByVal icdev As Short, ByVal page As Byte, ByRef pData As Byte) As Int32
 
     ' Apaga la tarjeta
     Public Declare Function rf_halt Lib "MasterRD.dll" (ByVal icdev As Short) As Int32

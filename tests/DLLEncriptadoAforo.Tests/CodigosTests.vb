@@ -74,6 +74,7 @@ Public Class BoletoTests
         Dim b As New Boleto
         Assert.Equal("72797665", b.AsciiADec("HOLA"))
         Assert.Equal("HOLA", b.DecAAscii("72797665"))
+        Assert.Equal("Hola", b.DecAAscii(b.AsciiADec("Hola")))
     End Sub
 
 End Class

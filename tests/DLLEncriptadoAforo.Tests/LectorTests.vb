@@ -94,9 +94,11 @@ Public Class LectorTests
         Assert.Equal("OK" & UID, Lector.IB_ISO_15693_Inventory())
         Assert.True(Lector.IB_ISO_15693_SeveralInventorys(Num, Lista))
         Assert.Equal(1, Num)
-        Assert.Equal("D4C3B2A1500104E0", Lista)
+        Assert.Equal(UID, Lista)
         Assert.True(Lector.IB_ISO_15693_WriteBlock(UID, 3, "A1B2C3D4"))
         Assert.Equal("A1B2C3D4", Lector.IB_ISO_15693_ReadBlock(UID, 3))
+        Assert.False(Lector.IB_ISO_15693_WriteBlock("E004015099999999", 3, "A1B2C3D4"))
+        Assert.Equal("Error", Lector.IB_ISO_15693_ReadBlock("E004015099999999", 3))
 
         Campo(UID & ",E004015011111111,E004015022222222")
         Assert.True(Lector.IB_SET_ISO_15693())
