@@ -353,7 +353,8 @@ Public Class Boleto
 
         For caAscii = 1 To Len(cadena)
             ' Los códigos menores a 32 y los mayores a 99 ocupan tres dígitos, los demás dos.
-            rt = rt & Asc(Mid(cadena, caAscii, 1)).ToString().PadLeft(IIf(Asc(Mid(cadena, caAscii, 1)) < 32, 3, 2), "0"c)
+            Dim Codigo As Integer = Asc(Mid(cadena, caAscii, 1))
+            rt = rt & Codigo.ToString().PadLeft(IIf(Codigo < 32, 3, 2), "0"c)
         Next
 
         Return rt
