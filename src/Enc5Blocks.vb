@@ -26,7 +26,7 @@ Public Class Enc5Blocks
 
         Elementos = Split(" A, B, C, D, E, F, G, H, I, J, K, L, M, N, O, P, Q, R , S, T, U, V, W, X, Y, Z, 2, 3, 4, 5, 6, 7, 9", ",")
 
-        If Not (valor >= 0 And valor <= valMax) Then
+        If Not (valor >= valMin And valor <= valMax) Then
             Err.Raise(Number:=vbObjectError + 22000)
         End If
 
@@ -49,7 +49,7 @@ Public Class Enc5Blocks
                 temp = Codifica(valor Mod 1185921, 4)
                 codigo = Elementos(Int(valor / 1185921))
                 codigo = codigo + temp
-            Case Is < 1291467968
+            Case Is < valMax
                 temp = Codifica(valor Mod 39135393, 5)
                 codigo = Elementos(Int(valor / 39135393))
                 codigo = codigo + temp
@@ -81,7 +81,7 @@ Public Class Enc5Blocks
         Dim iNum As Integer
 
         Try
-            sDia = Fecha.Day.ToString.ToString.PadLeft(2, "0")
+            sDia = Fecha.Day.ToString.PadLeft(2, "0")
             sMes = Fecha.Month.ToString.PadLeft(2, "0")
             sAno = Mid(Fecha.Year.ToString, 3, 2)
             sHor = Mid(Hora, 1, 3)
@@ -121,7 +121,7 @@ Public Class Enc5Blocks
         Dim sDia, sMes, sAno, sHor, sMin, sCodigo, sError As String
 
         Try
-            sDia = Fecha.Day.ToString.ToString.PadLeft(2, "0")
+            sDia = Fecha.Day.ToString.PadLeft(2, "0")
             sMes = Fecha.Month.ToString.PadLeft(2, "0")
             sAno = Mid(Fecha.Year.ToString, 3, 2)
             sHor = Mid(Hora, 1, 3)
