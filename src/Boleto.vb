@@ -46,7 +46,7 @@ Public Class Boleto
             Return mClase
         End Get
         Set(ByVal Value As Int16)
-            mClase = CShort(CStr(Value))
+            mClase = Value
         End Set
     End Property
     Public Property P1Plaza() As String
@@ -151,7 +151,7 @@ Public Class Boleto
         Dim EncInfo As String   'Variable de Info Encriptada
         Dim IntEncInfo(10) As Int16
         Dim Matriz32() As Byte
-        Dim FecBin, MesBin, DiaBin, ClaseBin, CarrBin, TmBin, HrBin, MinBin, SegBin, PlBin As String
+        Dim AnoBin, MesBin, DiaBin, ClaseBin, CarrBin, TmBin, HrBin, MinBin, SegBin, PlBin As String
         Dim ChkSum, ChkSumInfo, Aleat As String
         Dim Contador, i, Pos, ValorDecimal As Int16
 
@@ -162,7 +162,7 @@ Public Class Boleto
             If mFecUlt > DateSerial(2099, 12, 31) Then
                 Return "El año no puede ser mayor al 2099"
             Else
-                FecBin = DecABin(CLng(Mid(mFecUlt.Year.ToString, 3, 2)), 7)
+                AnoBin = DecABin(CLng(Mid(mFecUlt.Year.ToString, 3, 2)), 7)
             End If
             MesBin = DecABin(mFecUlt.Month, 4)
             DiaBin = DecABin(mFecUlt.Day, 5)
@@ -202,7 +202,7 @@ Public Class Boleto
                 PlBin = DecABin(CLng(mPlaza), 10)
             End If
 
-            Info = DiaBin & MesBin & TmBin & FecBin & CarrBin & MinBin & ClaseBin & PlBin & HrBin & SegBin
+            Info = DiaBin & MesBin & TmBin & AnoBin & CarrBin & MinBin & ClaseBin & PlBin & HrBin & SegBin
 
             ChkSum = CalcChkSum(Info)
             ValorDecimal = Long.Parse(ChkSum, Globalization.NumberStyles.HexNumber)
@@ -254,18 +254,15 @@ Public Class Boleto
         'Declaro Variables..........................
         Dim tmpQuitaChkSum As String
         Dim ChkSum, ChkSumCalc As String
-        Dim caInfoBin, dlFecBin, dlClaseBin, dlCarrBin, dlChkSumPunto As String
-        Dim dlTmBin, dlHrBin, dlPlBin As String
+        Dim caInfoBin, dlDiaBin, dlAnoBin, dlTmBin, dlClaseBin As String
+        Dim dlMesBin, dlCarrBin, dlMinBin, dlPlBin As String
         Dim Fec1, Fec2 As Date
         Dim Matriz32() As Byte
         Dim EntChkSum As Int16
-        Dim AnSt, MeSt As String
-        'Arreglo donde se almacena los enteros encriptados
-        Dim cpIntInfoEnc() As Int16
+        Dim dlHrBin, dlSegBin As String
 
         Try
 
-            ReDim cpIntInfoEnc(10)
             caInfoBin = ""
 
             'Convertimos de Baae 32 a Decimal
@@ -292,27 +289,27 @@ Public Class Boleto
             End If
 
             'Obtenemos los valores de las variables binarios
-            dlFecBin = Mid(tmpQuitaChkSum, 1, 5)
-            dlTmBin = Mid(tmpQuitaChkSum, 6, 4)
-            dlCarrBin = Mid(tmpQuitaChkSum, 10, 10)
-            dlClaseBin = Mid(tmpQuitaChkSum, 20, 7)
-            dlHrBin = Mid(tmpQuitaChkSum, 27, 14)
-            dlPlBin = Mid(tmpQuitaChkSum, 41, 6)
-            dlChkSumPunto = Mid(tmpQuitaChkSum, 47, 10)
-            caInfoBin = Mid(tmpQuitaChkSum, 57, 10)
+            dlDiaBin = Mid(tmpQuitaChkSum, 1, 5)
+            dlMesBin = Mid(tmpQuitaChkSum, 6, 4)
+            dlTmBin = Mid(tmpQuitaChkSum, 10, 10)
+            dlAnoBin = Mid(tmpQuitaChkSum, 20, 7)
+            dlCarrBin = Mid(tmpQuitaChkSum, 27, 14)
+            dlMinBin = Mid(tmpQuitaChkSum, 41, 6)
+            dlClaseBin = Mid(tmpQuitaChkSum, 47, 10)
+            dlPlBin = Mid(tmpQuitaChkSum, 57, 10)
 
-            AnSt = Mid(tmpQuitaChkSum, 67, 5)
-            MeSt = Mid(tmpQuitaChkSum, 72, 6)
+            dlHrBin = Mid(tmpQuitaChkSum, 67, 5)
+            dlSegBin = Mid(tmpQuitaChkSum, 72, 6)
 
-            Fec1 = New Date(2000 + Me.BinADec(dlClaseBin), Me.BinADec(dlTmBin), Me.BinADec(dlFecBin))
+            Fec1 = New Date(2000 + Me.BinADec(dlAnoBin), Me.BinADec(dlMesBin), Me.BinADec(dlDiaBin))
             mFecUlt = Fec1
 
-            mTramo = Me.BinADec(dlCarrBin)
-            mCarr = Me.BinADec(dlHrBin)
-            mClase = Me.BinADec(dlChkSumPunto)
-            mPlaza = Me.BinADec(caInfoBin).ToString()
+            mTramo = Me.BinADec(dlTmBin)
+            mCarr = Me.BinADec(dlCarrBin)
+            mClase = Me.BinADec(dlClaseBin)
+            mPlaza = Me.BinADec(dlPlBin).ToString()
 
-            Fec2 = New Date(2001, 1, 1, Me.BinADec(AnSt), Me.BinADec(dlPlBin), Me.BinADec(MeSt))
+            Fec2 = New Date(2001, 1, 1, Me.BinADec(dlHrBin), Me.BinADec(dlMinBin), Me.BinADec(dlSegBin))
             mHoraUlt = Fec2.Hour.ToString().PadLeft(2, "0"c) + ":" + _
                          Fec2.Minute.ToString().PadLeft(2, "0"c) + ":" + _
                          Fec2.Second.ToString().PadLeft(2, "0"c)
@@ -383,13 +380,13 @@ Public Class Boleto
 
         Dim IntEncInfo(10) As Int16
         Dim InfoCla As String
-        Dim FecBin, DiaBin, SaldoAntBin, SaldoNvoBin, FecHrBin, NoPCoBin, NoPSCBin As String
+        Dim AnoBin, DiaBin, SaldoAntBin, SaldoNvoBin, MesBin, TpoTarjBin, PasadasBin As String
         Dim ChkSum, ChkSumInfo, PreAle, AleInfo As String
         Dim Contador, Pos As Int16
         Dim Matriz32() As Byte
         Dim Matriz32SC() As Byte
         Dim EntChkSum, Contador1 As Int16
-        Dim InfoCliSC, FecBinSC, FecHrBinSC, DiaBinSC, SaldoAntBinSC, SaldoNvoBinSC, NoPSCBinSC As String
+        Dim InfoCliSC, AnoBinSC, MesBinSC, DiaBinSC, SaldoAntBinSC, SaldoNvoBinSC, PasadasBinSC As String
 
         InfoCla = ""
 
@@ -397,17 +394,17 @@ Public Class Boleto
             If mFecHr > DateSerial(2063, 12, 31) Then
                 Return "El año no puede ser mayor al 2063"
             Else
-                FecBin = DecABin(CLng(Mid(mFecHr.Year.ToString, 3, 2)), 6)
+                AnoBin = DecABin(CLng(Mid(mFecHr.Year.ToString, 3, 2)), 6)
             End If
 
-            FecHrBin = DecABin(mFecHr.Month, 4)
+            MesBin = DecABin(mFecHr.Month, 4)
             DiaBin = DecABin(mFecHr.Day, 5)
 
             'Informacion Tarjeta
             If mTpoTarj > 99 Then
                 Return "Tpo. Tarj. inválida."
             Else
-                NoPCoBin = DecABin(mTpoTarj, 7)
+                TpoTarjBin = DecABin(mTpoTarj, 7)
             End If
 
             If mSaldoAnt > 9900099 Then
@@ -425,10 +422,10 @@ Public Class Boleto
             If mPasadas > 99 Then
                 Return "No pasadas inválido"
             Else
-                NoPSCBin = DecABin(mPasadas, 7)
+                PasadasBin = DecABin(mPasadas, 7)
             End If
 
-            InfoCla = DiaBin & FecHrBin & NoPCoBin & FecBin & SaldoAntBin & SaldoNvoBin & NoPSCBin
+            InfoCla = DiaBin & MesBin & TpoTarjBin & AnoBin & SaldoAntBin & SaldoNvoBin & PasadasBin
 
             ChkSum = CalcChkSum(InfoCla)
             EntChkSum = Long.Parse(ChkSum, Globalization.NumberStyles.HexNumber)
@@ -455,10 +452,10 @@ Public Class Boleto
             If mSCFecHr > DateSerial(2063, 12, 31) Then
                 Return "El año no puede ser mayor al 2063"
             Else
-                FecBinSC = DecABin(CLng(Mid(mSCFecHr.Year.ToString, 3, 2)), 6)
+                AnoBinSC = DecABin(CLng(Mid(mSCFecHr.Year.ToString, 3, 2)), 6)
             End If
 
-            FecHrBinSC = DecABin(mSCFecHr.Month, 4)
+            MesBinSC = DecABin(mSCFecHr.Month, 4)
             DiaBinSC = DecABin(mSCFecHr.Day, 5)
 
             'Informacion Tarjeta
@@ -481,11 +478,11 @@ Public Class Boleto
             If mSCPasadas > 99 Then
                 Return "No pasadas inválido SC"
             Else
-                NoPSCBinSC = DecABin(mSCPasadas, 7)
+                PasadasBinSC = DecABin(mSCPasadas, 7)
             End If
 
             'Construimos el Codigo en Binario
-            InfoCliSC = DiaBinSC & FecHrBinSC & FecBinSC & SaldoAntBinSC & SaldoNvoBinSC & NoPSCBinSC
+            InfoCliSC = DiaBinSC & MesBinSC & AnoBinSC & SaldoAntBinSC & SaldoNvoBinSC & PasadasBinSC
 
             'Calculamos el ChkSum y lo agregamos al inicio
             ChkSum = CalcChkSum(InfoCliSC)
@@ -528,20 +525,16 @@ Public Class Boleto
             Return "Error: CodigoForaneo"
         End If
 
-        Dim cpIntInfoEnc() As Int16
         Dim caInfoBin, caLectura1, caLectura2 As String
         Dim Matriz32() As Byte
-        Dim IntQuitaChkSum As Int16
+        Dim EntChkSum As Int16
         Dim tmpQuitaChkSum As String
-        Dim WL_FecBin, WL_TpoTajBin, WL_NoPCoBin, ChkSum, ChkSumCalc As String
+        Dim WL_DiaBin, WL_MesBin, WL_TpoTarjBin, ChkSum, ChkSumCalc As String
         Dim WL_SaldoAntBin, WL_SaldoNvoBin As String
         Dim Fec1, Fec2 As Date
-        Dim WL_SCMesBin, WL_FecBinSC, WL_NoPSCbin, WL_SCFecBin, WL_SCFecTbin, WL_SCSaldoAntBin, WL_SCSaldoNvoBin, WL_SCPasadas As String
+        Dim WL_SCMesBin, WL_AnoBin, WL_PasadasBin, WL_SCDiaBin, WL_SCAnoBin, WL_SCSaldoAntBin, WL_SCSaldoNvoBin, WL_SCPasadas As String
 
         Try
-            'Declaro Arreglo para las Transacciones y Debito
-            ReDim cpIntInfoEnc(10)
-
             'JALO INFORMACION 1 del BOLETO
             caLectura1 = peLect1
             'Limpio la variable donde se alma el enc en binario
@@ -555,9 +548,9 @@ Public Class Boleto
             Next
 
             'ChkSum
-            IntQuitaChkSum = Convert.ToInt16(Mid(caInfoBin, 1, 8), 2)
+            EntChkSum = Convert.ToInt16(Mid(caInfoBin, 1, 8), 2)
 
-            ChkSum = IntQuitaChkSum.ToString("X").PadLeft(2, "0"c)
+            ChkSum = EntChkSum.ToString("X").PadLeft(2, "0"c)
 
             'Quitamos chksum 
             tmpQuitaChkSum = Mid(caInfoBin, 9, 77)
@@ -570,27 +563,27 @@ Public Class Boleto
             End If
 
             'Obtenemos los valores de las variables binarios
-            WL_FecBin = Mid(tmpQuitaChkSum, 1, 5)
-            WL_TpoTajBin = Mid(tmpQuitaChkSum, 6, 4)
-            WL_NoPCoBin = Mid(tmpQuitaChkSum, 10, 7)
-            WL_FecBinSC = Mid(tmpQuitaChkSum, 17, 6)
+            WL_DiaBin = Mid(tmpQuitaChkSum, 1, 5)
+            WL_MesBin = Mid(tmpQuitaChkSum, 6, 4)
+            WL_TpoTarjBin = Mid(tmpQuitaChkSum, 10, 7)
+            WL_AnoBin = Mid(tmpQuitaChkSum, 17, 6)
             WL_SaldoAntBin = Mid(tmpQuitaChkSum, 23, 24)
             WL_SaldoNvoBin = Mid(tmpQuitaChkSum, 47, 24)
-            WL_NoPSCbin = Mid(tmpQuitaChkSum, 71, 7)
+            WL_PasadasBin = Mid(tmpQuitaChkSum, 71, 7)
 
             'Extraemos la Informacion Original
             'Obtenemos la Fecha
-            Fec1 = New Date(2000 + Me.BinADec(WL_FecBinSC), Me.BinADec(WL_TpoTajBin), Me.BinADec(WL_FecBin))
+            Fec1 = New Date(2000 + Me.BinADec(WL_AnoBin), Me.BinADec(WL_MesBin), Me.BinADec(WL_DiaBin))
             'Guardamos la Fecha Convertida
             mFecHr = Fec1
 
-            mTpoTarj = Me.BinADec(WL_NoPCoBin)
+            mTpoTarj = Me.BinADec(WL_TpoTarjBin)
 
             mSaldoAnt = BinADec(WL_SaldoAntBin)
 
             mSaldoNvo = BinADec(WL_SaldoNvoBin)
 
-            mPasadas = Me.BinADec(WL_NoPSCbin)
+            mPasadas = Me.BinADec(WL_PasadasBin)
 
             'JALO INFORMACION 2 del BOLETO----------------------------------------------------
             caLectura2 = peLect2
@@ -605,9 +598,9 @@ Public Class Boleto
             Next
 
             'ChkSum
-            IntQuitaChkSum = Convert.ToInt16(Mid(caInfoBin, 1, 8), 2)
+            EntChkSum = Convert.ToInt16(Mid(caInfoBin, 1, 8), 2)
 
-            ChkSum = IntQuitaChkSum.ToString("X").PadLeft(2, "0"c)
+            ChkSum = EntChkSum.ToString("X").PadLeft(2, "0"c)
 
             'Quitamos chksum 
             tmpQuitaChkSum = Mid(caInfoBin, 9, 70)
@@ -620,16 +613,16 @@ Public Class Boleto
             End If
 
             'Obtenemos los valores de las variables binarios
-            WL_SCFecBin = Mid(tmpQuitaChkSum, 1, 5)
+            WL_SCDiaBin = Mid(tmpQuitaChkSum, 1, 5)
             WL_SCMesBin = Mid(tmpQuitaChkSum, 6, 4)
-            WL_SCFecTbin = Mid(tmpQuitaChkSum, 10, 6)
+            WL_SCAnoBin = Mid(tmpQuitaChkSum, 10, 6)
             WL_SCSaldoAntBin = Mid(tmpQuitaChkSum, 16, 24)
             WL_SCSaldoNvoBin = Mid(tmpQuitaChkSum, 40, 24)
             WL_SCPasadas = Mid(tmpQuitaChkSum, 64, 7)
 
             'Extraemos la Informacion Original
             'Obtenemos la Fecha
-            Fec2 = New Date(2000 + Me.BinADec(WL_SCFecTbin), Me.BinADec(WL_SCMesBin), Me.BinADec(WL_SCFecBin))
+            Fec2 = New Date(2000 + Me.BinADec(WL_SCAnoBin), Me.BinADec(WL_SCMesBin), Me.BinADec(WL_SCDiaBin))
             'Guardamos la Fecha Convertida
             mSCFecHr = Fec2
 
