@@ -1,6 +1,6 @@
 Public Class EncriptQR
 
-    Private mClase As String
+    Private mClase As Integer
     Private mCarr As Integer
     Private mFecUlt As Date
     Private mHoraUlt As String
@@ -170,12 +170,12 @@ Public Class EncriptQR
 
             v_BinTpU = DecABin(mTpoUsr, 7)
 
-            If CInt(mClase) > 200 Then
+            If mClase > 200 Then
                 v_Error = "La clase no puede ser mayor a 200"
                 Return v_Error
             End If
 
-            v_BinCLS = DecABin(CInt(mClase), 8)
+            v_BinCLS = DecABin(mClase, 8)
 
             If mPlaza > 1000 Then
                 v_Error = "La Plaza no puede ser mayor a 1000"

@@ -1,6 +1,6 @@
 Public Class Encripta2
 
-    Private mClase As String
+    Private mClase As Integer
     Private mCarr As Integer
     Private mFecUlt As Date
     Private mHoraUlt As String
@@ -102,12 +102,12 @@ Public Class Encripta2
 
             v_BinCJL = DecABin(mCarr, 14)
 
-            If CInt(mClase) > 999 Then
+            If mClase > 999 Then
                 v_Error = "La clase no puede ser mayor a 999"
                 Return v_Error
             End If
 
-            v_BinCLS = DecABin(CInt(mClase), 10)
+            v_BinCLS = DecABin(mClase, 10)
             If mPlaza > 1000 Then
                 v_Error = "La Plaza no puede ser mayor a 1000"
                 Return v_Error
