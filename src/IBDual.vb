@@ -1,5 +1,3 @@
-Imports System.Runtime.CompilerServices
-
 ''' <summary>
 ''' Clase para lectura de tarjetas IB
 ''' </summary>
@@ -78,10 +76,10 @@ Public Class IBDual
     ''' <remarks></remarks>
     Public Function LeeTarjeta(ByVal LlaveA As Boolean, ByVal Llave As String, ByVal Bloque As Integer, ByVal EsNFC As Boolean) As String
         Dim a As Integer
-        Dim longi As Byte
-        Dim l1 As Byte
+        Dim Bloq As Byte
+        Dim ModoLlave As Byte
         Dim leidos As Byte
-        Dim l2(200) As Byte
+        Dim BytesLlave(200) As Byte
         Dim bloques(200) As Byte
         Dim Cadena As String
         ' The key must be six bytes written as 12 hex characters. Spaces around it are trimmed
@@ -91,21 +89,21 @@ Public Class IBDual
         For a = 0 To 5
 
             ' Each pair of characters is read as one hex byte, so "FF" becomes 255.
-            l2(a) = Val("&H" & Mid(Trim(Llave), a * 2 + 1, 2))
+            BytesLlave(a) = Val("&H" & Mid(Trim(Llave), a * 2 + 1, 2))
         Next
         ' The reader is never called for a block outside 0 to 63.
         If Bloque < 0 Or Bloque > 63 Then Return "Error en numero de bloque"
-        If LlaveA Then l1 = &H60 'Llave A.
-        If LlaveA = False Then l1 = &H61 'Llave B.
-        longi = Bloque 'Bloque de la tarjeta.
+        If LlaveA Then ModoLlave = &H60 'Llave A.
+        If LlaveA = False Then ModoLlave = &H61 'Llave B.
+        Bloq = Bloque 'Bloque de la tarjeta.
         If EsNFC = False Then
-            a = rf_M1_authentication2(0, l1, longi, l2(0))
+            a = rf_M1_authentication2(0, ModoLlave, Bloq, BytesLlave(0))
             'VALIDAR LA AUTENTIFICACIÓN CON CADENA DE ERROR SI RESULTA NEGATIVO
             If a <> 0 Then Return "Error de autenticacion"
         End If
         ' leidos is the byte count the reader returned, so a 16-byte block comes back as "OK"
         ' followed by 32 hex characters.
-        a = rf_M1_read(0, longi, bloques(0), leidos)
+        a = rf_M1_read(0, Bloq, bloques(0), leidos)
         If a <> 0 Then Return "Error en lectura de tarjeta"
         Cadena = ""
         For a = 0 To leidos - 1
@@ -126,9 +124,9 @@ Public Class IBDual
     Public Function EscribeTarjeta(ByVal LlaveA As Boolean, ByVal Llave As String, ByVal Bloque As Integer, ByVal Datos As String, ByVal EsNFC As Boolean) As String
         Dim a As Integer
         Dim Bloq As Byte
-        Dim t As Byte
-        Dim bloques(200) As Byte
-        Dim reporte(200) As Byte
+        Dim ModoLlave As Byte
+        Dim BytesLlave(200) As Byte
+        Dim BytesDatos(200) As Byte
         Dim NumB As Short 'cuenta las direcciones posibles en la memoria de la tarjeta
 
         ' Only the Mifare path needs a key, so NFC callers can pass an empty one. The length here
@@ -136,7 +134,7 @@ Public Class IBDual
         If EsNFC = False Then
             If Len(Llave) <> 12 Then Return "Error en longitud de llave"
             For a = 0 To 5
-                bloques(a) = Val("&H" & Mid(Llave, a * 2 + 1, 2))
+                BytesLlave(a) = Val("&H" & Mid(Llave, a * 2 + 1, 2))
             Next
         End If
 
@@ -146,17 +144,17 @@ Public Class IBDual
         ' Exactly 16 bytes are always taken from the first 32 characters of Datos. Anything after
         ' character 32 never reaches the card.
         For a = 0 To 15
-            reporte(a) = Val("&H" & Mid(Datos, a * 2 + 1, 2))
+            BytesDatos(a) = Val("&H" & Mid(Datos, a * 2 + 1, 2))
         Next
         Bloq = Bloque
         If EsNFC = False Then
-            If LlaveA = True Then t = &H60 Else t = &H61
-            a = rf_M1_authentication2(0, t, Bloq, bloques(0))
+            If LlaveA = True Then ModoLlave = &H60 Else ModoLlave = &H61
+            a = rf_M1_authentication2(0, ModoLlave, Bloq, BytesLlave(0))
             If a <> 0 Then Return "Error de autenticación"
         End If
         ' NFC writes use the same 16-byte call, which is why GrabaPg56789NFC pads each page to 32
         ' characters.
-        a = rf_M1_write(0, Bloq, reporte(0))
+        a = rf_M1_write(0, Bloq, BytesDatos(0))
         If a <> 0 Then Return "Error al escribir en tarjeta"
         Return "OK"
     End Function
@@ -167,9 +165,8 @@ Public Class IBDual
     ''' <param name="Duracion">Indica la duración del sonido</param>
     ''' <remarks></remarks>
     Public Sub Beep(ByVal Duracion As Short)
-        Dim A As Short
         ' Duracion is passed on as a Byte, and the DLL result is not reported to the caller.
-        A = rf_beep(0, Duracion)
+        rf_beep(0, Duracion)
     End Sub
 
     ''' <summary>
@@ -178,9 +175,8 @@ Public Class IBDual
     ''' <param name="Color">Indica la duración y el color a utilizar</param>
     ''' <remarks></remarks>
     Public Sub Led(ByVal Color As Short)
-        Dim A As Short
         ' Color is passed on as a Byte, and the DLL result is not reported to the caller.
-        A = rf_light(0, Color)
+        rf_light(0, Color)
     End Sub
 
     ''' <summary>
@@ -189,21 +185,21 @@ Public Class IBDual
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function SolicitaUIDNFC() As String
-        Dim s As Integer
+        Dim a As Integer
         Dim aux1 As String
-        Dim t As Byte
+        Dim s As Byte
         Dim u(200) As Byte
         Dim TagType As Short
 
-        s = rf_request(0, &H52, TagType)
-        If s <> 0 Then Return "Error en solicitud" 'en el TAG.
+        a = rf_request(0, &H52, TagType)
+        If a <> 0 Then Return "Error en solicitud" 'en el TAG.
         ' Unlike SolicitaUID there is no anticollision step; rf_ul_select returns the UID and its
-        ' length t directly.
-        s = rf_ul_select(0, u(0), t)
-        If s <> 0 Then Return "Error en transaccion" 'seleccionar
+        ' length s directly.
+        a = rf_ul_select(0, u(0), s)
+        If a <> 0 Then Return "Error en transaccion" 'seleccionar
         aux1 = ""
-        For s = 0 To t - 1
-            aux1 = aux1 & (Right("00" & Hex(u(s)), 2))
+        For a = 0 To s - 1
+            aux1 = aux1 & (Right("00" & Hex(u(a)), 2))
         Next
         Return "OK" & aux1
     End Function
@@ -350,7 +346,6 @@ Public Class IBDual
     End Function
 
     Public Function IB_ISO_15693_Inventory() As String 'Añadido el 25 de Enero de 2015
-        Dim u(200) As Byte
         Dim uID(200) As Byte
         Dim longi As Byte
         Dim a As Integer
@@ -406,18 +401,14 @@ Public Class IBDual
         Dim u(200) As Byte
         Dim uID(200) As Byte
         Dim a As Integer
-        Dim devuelve As String = ""
-        Dim Cuerpo As String = ""
 
         Try
-            Cuerpo = Inventory
             ' Same UID format as IB_ISO_15693_ReadBlock.
             For a = 0 To 7
-                uID(a) = Val("&H" & Mid(Cuerpo, a * 2 + 1, 2))
+                uID(a) = Val("&H" & Mid(Inventory, a * 2 + 1, 2))
             Next
-            Cuerpo = Dato
             For a = 0 To 4
-                u(a) = Val("&H" & Mid(Cuerpo, a * 2 + 1, 2))
+                u(a) = Val("&H" & Mid(Dato, a * 2 + 1, 2))
             Next
             a = ISO15693_Write(0, 6, uID(0), Bloque, u(0))
             If a = 0 Then Return True Else Return False
@@ -427,7 +418,6 @@ Public Class IBDual
     End Function
 
     Public Function IB_ISO_15693_SeveralInventorys(ByRef NumInventorys As Short, ByRef ListaInvs As String) As Boolean 'Añadido el 12 de Mayo de 2015
-        Dim u(200) As Byte
         Dim uID(200) As Byte
         Dim longi As Byte
         Dim a As Integer
