@@ -99,9 +99,9 @@ Public Class Enc5Blocks
             sCodigo = sCodigo + "-" + Me.Codifica(CLng(sHor), 2)
             sCodigo += Me.Codifica(CLng(sMin), 2)
 
-            sCodigo = sCodigo + "-" + Me.Codifica(CLng(Folio), 5)
+            sCodigo = sCodigo + "-" + Me.Codifica(Folio, 5)
 
-            sCodigo = sCodigo + "-" + Me.Codifica(CLng(iNum), 3)
+            sCodigo = sCodigo + "-" + Me.Codifica(iNum, 3)
 
         Catch exp As Exception
 
@@ -137,7 +137,7 @@ Public Class Enc5Blocks
             sCodigo = sCodigo + "-" + Me.Codifica(CLng(sHor), 2)
             sCodigo += Me.Codifica(CLng(sMin), 2)
 
-            sCodigo = sCodigo + "-" + Me.Codifica(CLng(Folio), 5)
+            sCodigo = sCodigo + "-" + Me.Codifica(Folio, 5)
 
         Catch exp As Exception
 
